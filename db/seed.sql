@@ -18,7 +18,7 @@ INSERT INTO admission VALUES ('IP0001', 'P0001', '2026-12-01 09:30', 'D001', 'NS
 INSERT INTO verbal_order (ip_no, admdocode, calldocode, calluscode, instructions, verifyinstr, call_date, prescexist, invgstexist,
                           dblverif, dblverifuser, ho_code, edit_date)
 VALUES ('IP0001', 'D001', 'D001', 'U001', 'Start paracetamol and check blood count', 'Y', '2026-12-02 10:15', 'Y', 'Y',
-        true, 'U002', 'H01', '2026-12-02 10:20');
+        true, 'U002', 'H01', now() - interval '1 hour');  -- still within anna's edit window
 
 INSERT INTO prescription (ip_no, von_slno, generic_name, medicine_name, dosage, frequency, route, period, remarks, status)
 VALUES ('IP0001', 1, 'paracetamol', 'dolo 650', 650, 'TID', 'Oral', 3, 'After food', 2);

@@ -8,8 +8,8 @@ if ! command -v fastcgi-mono-server4 >/dev/null || ! command -v nginx >/dev/null
 fi
 (cd src && npm install --no-audit --no-fund --silent)
 dotnet build src/App.vbproj -nologo -v q
-bash scripts/db.sh
 bash scripts/stop.sh
+bash scripts/db.sh
 mkdir -p .run
 nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 >.run/mono.log 2>&1 &
 echo $! >.run/mono.pid
