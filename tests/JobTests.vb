@@ -1,0 +1,98 @@
+' One test a job of the page, through the site as the README's test command starts it.
+Public Class JobTests
+    Friend Shared Function OrderFields(instructions As String, ParamArray more() As String) As String()
+        Return {"txtEntDate", DateTime.Now.ToString("dd/MM/yyyy hh:mm:ss tt", CultureInfo.InvariantCulture), "hiddoccode", "D002", "txtDocList", "Sara Thomas",
+                "ChkVerified", "on", "txtinstructions", instructions, "btnSave", "Save"}.Concat(more).ToArray()
+    End Function
+
+    ' Saves a new order as the page's script does once the second nurse's check passed; answers its number.
+    Friend Shared Function SaveVerified(browser As Browser, instructions As String) As String
+        browser.PostBack(OrderFields(instructions, "hdnDblVerified", "Y", "hdnDblVerifyUserCode", "U002"))
+        Return browser.Field("hidReqNo")
+    End Function
+
+    <Fact>
+    Sub J0_SignInReturnsToThePageAskedFor()
+        Dim browser As New Browser
+        browser.Open(Browser.PatientPage)
+        Assert.StartsWith("/login.aspx?ReturnUrl=", browser.Url)
+        browser.PostBack("txtUserName", "anna", "txtPassword", "anna123", "btnLogin", "Sign in")
+        Assert.Equal(Browser.PatientPage, browser.Url)
+        Assert.Contains("<div id=""Div_Patient_ID"">P0001</div>", browser.Html)
+    End Sub
+
+    <Fact>
+    Sub J1_OpensTheAdmissionWithItsOrdersAndVerificationMode()
+        Dim anna = Browser.SignedIn("anna", "anna123")
+        For Each shown In {"Mary Joseph", "F/ ", ">IP0001<", "01/12/2026 09:30:00 AM", "Dr. John Mathew", "Ward A", "Private", "Room 204", "B-204-1"}
+            Assert.Contains(shown, anna.Html)
+        Next
+        Assert.True(anna.Listed("Start paracetamol and check blood count"))
+        Assert.Equal("D", anna.Field("hdnVerifReq"))
+        Assert.Equal("E", Browser.SignedIn("clara", "clara123").Field("hdnVerifReq"))
+    End Sub
+
+    <Fact>
+    Sub J2_SavesANewOrderAfterTheSecondNursesCheck()
+        Dim anna = Browser.SignedIn("anna", "anna123")
+        anna.PostBack(OrderFields("Give ORS 200 ml"))
+        Assert.Contains("DoubleVerification();", anna.Html)
+        Assert.Equal("btnSave", anna.Field("hdnVerifCalledBy"))
+        anna.PostBack("hdnDblVerified", "Y", "hdnDblVerifyUserCode", "U002", "btnSave", "Save")
+        Assert.Contains("ShowError('Info','Data saved successfully');ShowButtonDiv();", anna.Html)
+        Assert.Matches("^\d+$", anna.Field("hidReqNo"))
+        Assert.True(anna.Listed("Give ORS 200 ml"))
+    End Sub
+
+    <Fact>
+    Sub J3_DoubleVerificationAuthorisesAnotherNurseWithPermission()
+        Dim xml = Browser.SignedIn("anna", "anna123").PageMethod("GetDVUserAuth", "{""UserName"":""bella"",""Pwd"":""bella123""}")
+        Assert.Contains("<UserCode>U002</UserCode>", xml)
+        Assert.Contains("<Auth>Y</Auth>", xml)
+    End Sub
+
+    <Fact>
+    Sub J4_EyewitnessVerifiesAnOrderOfAnEyewitnessStation()
+        Dim clara = Browser.SignedIn("clara", "clara123")
+        clara.PostBack(OrderFields("Nebulise with salbutamol"))
+        Assert.Contains("EyewitnessVerification();", clara.Html)
+        Dim xml = clara.PageMethod("GetEyeWitnessUserAuth", "{""UserName"":""bella"",""Pwd"":""bella123""}")
+        Assert.Contains("<Auth>Y</Auth>", xml)
+        clara.PostBack("hdnEyeWitnessVerified", "Y", "hdnEyeWitnessNurseCode", "U002", "btnSave", "Save")
+        Assert.Contains("ShowError('Info','Data saved successfully')", clara.Html)
+        Dim view = clara.PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""" & clara.Field("hidReqNo") & """}}")
+        Assert.Contains("title='Eyewitness'>Bella Varghese", view)
+    End Sub
+
+    <Fact>
+    Sub J5_EditsOwnRecentOrder()
+        Dim anna = Browser.SignedIn("anna", "anna123")
+        Dim number = SaveVerified(anna, "Check BP hourly")
+        anna.Open(Browser.PatientPage)
+        anna.PostBack("__EVENTTARGET", anna.EditTarget("Check BP hourly"))
+        Assert.Equal(number, anna.Field("hidReqNo"))
+        Assert.Contains(">Check BP hourly</textarea>", anna.Html)
+        anna.PostBack("txtinstructions", "Check BP every 2 hours", "hdnDblVerified", "Y", "hdnDblVerifyUserCode", "U002", "btnSave", "Save")
+        Assert.Contains("ShowError('Info','Data edited successfully')", anna.Html)
+        Assert.True(anna.Listed("Check BP every 2 hours"))
+        Assert.False(anna.Listed("Check BP hourly"))
+    End Sub
+
+    <Fact>
+    Sub J6_ReloadsAnOrdersPrescriptionsAndInvestigations()
+        Dim anna = Browser.SignedIn("anna", "anna123")
+        anna.PostBack("__EVENTTARGET", "BtnLoadPrev", "hidReqNo", "1")
+        Assert.Contains("$('#DivEditData').show();", anna.Html)
+        Assert.Contains("Paracetamol (Dolo 650)", anna.Html)
+        Assert.Contains("Complete Blood Count", anna.Html)
+    End Sub
+
+    <Fact>
+    Sub J7_ViewsAnOrderWithItsPrescriptionsAndInvestigations()
+        Dim html = Browser.SignedIn("anna", "anna123").PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""1""}}")
+        For Each shown In {"Mary Joseph", "12 Rose Villa, MG Road, Kochi", "01/12/2026 09:30:00 AM", "B-204-1", "02/12/2026 10:15:00 AM", "Dr. John Mathew",
+                          "Anna George", "Start paracetamol and check blood count", "Bella Varghese", "Paracetamol (Dolo 650)", "Continue", "10:30:00 AM", "Complete Blood Count"}
+            Assert.Contains(shown, html)
+        Next
+    End Sub
+End Class
