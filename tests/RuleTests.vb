@@ -60,10 +60,11 @@ Public Class RuleTests
 
     <Fact>
     Sub AFailedSaveSaysSoAndIsLogged()
+        Dim logFile = IO.Path.Combine(AppContext.BaseDirectory, "../../../../src/App_Data/verbalorder.log")
+        Dim before = If(IO.File.Exists(logFile), IO.File.ReadAllText(logFile).Length, 0)
         Dim anna = Browser.SignedIn("anna", "anna123")
         anna.PostBack(JobTests.OrderFields("Order for an unknown doctor", "hiddoccode", "D999", "hdnDblVerified", "Y"))
         Assert.Contains("ShowError('Error','Error on save')", anna.Html)
-        Dim log = IO.File.ReadAllText(IO.Path.Combine(AppContext.BaseDirectory, "../../../../src/App_Data/verbalorder.log"))
-        Assert.Contains("Method : SaveVerbalOrder", log)
+        Assert.Contains("Method : SaveVerbalOrder", IO.File.ReadAllText(logFile).Substring(before))
     End Sub
 End Class
