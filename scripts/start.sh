@@ -18,4 +18,5 @@ for i in $(seq 60); do
     curl -fs -o /dev/null http://127.0.0.1:8080/login.aspx && break
     sleep 2
 done
+curl -fs -o /dev/null http://127.0.0.1:8080/login.aspx || { echo "The site did not start: see .run/mono.log" >&2; exit 1; }
 echo "Site up: http://127.0.0.1:8080/verbalorder.aspx?Pt_No=P0001&IpNo=IP0001&AdmitDate=01/12/2026&DoCode=D001"
