@@ -14,9 +14,9 @@ mkdir -p .run
 nohup fastcgi-mono-server4 /applications=/:"$PWD/src" /socket=tcp:127.0.0.1:9000 >.run/mono.log 2>&1 &
 echo $! >.run/mono.pid
 nginx -p "$PWD/" -c host/nginx.conf
-for i in $(seq 60); do
-    curl -fs -o /dev/null http://127.0.0.1:8080/login.aspx && break
+tries=0
+until curl -fs -o /dev/null http://127.0.0.1:8080/login.aspx; do
+    (( ++tries < 60 )) || { echo "The site did not start: see .run/mono.log" >&2; exit 1; }
     sleep 2
 done
-curl -fs -o /dev/null http://127.0.0.1:8080/login.aspx || { echo "The site did not start: see .run/mono.log" >&2; exit 1; }
 echo "Site up: http://127.0.0.1:8080/verbalorder.aspx?Pt_No=P0001&IpNo=IP0001&AdmitDate=01/12/2026&DoCode=D001"

@@ -1,8 +1,11 @@
 Namespace Cylaza.Mediware.CAS.Domain
     Public Class PatientBLL
+        ' The patient's age today in years, months and days, as the page reads it.
+        Friend Const AgeColumns As String = "date_part('year', age(dob))::int AS PTN_YEARAGE, date_part('month', age(dob))::int AS PTN_MONTHAGE, " &
+            "date_part('day', age(dob))::int AS PTN_DAYAGE"
+
         Public Function GetPatientById(ByVal ptNo As String, ByVal ipNo As String, ByVal opNo As String, ByVal name As String, ByVal phone As String) As DataTable
-            Return Query("SELECT pt_name AS PTC_PTNAME, sex AS Gender, date_part('year', age(dob))::int AS PTN_YEARAGE, " &
-                         "date_part('month', age(dob))::int AS PTN_MONTHAGE, date_part('day', age(dob))::int AS PTN_DAYAGE FROM patient WHERE pt_no = @p0", ptNo)
+            Return Query("SELECT pt_name AS PTC_PTNAME, sex AS Gender, " & AgeColumns & " FROM patient WHERE pt_no = @p0", ptNo)
         End Function
     End Class
 
@@ -14,8 +17,7 @@ Namespace Cylaza.Mediware.CAS.Domain
         End Function
 
         Public Function GetPatientDataForAdmissionPrint(ByVal ipNo As String) As DataTable
-            Return Query("SELECT p.sex AS PTC_SEX, date_part('year', age(p.dob))::int AS PTN_YEARAGE, date_part('month', age(p.dob))::int AS PTN_MONTHAGE, " &
-                         "date_part('day', age(p.dob))::int AS PTN_DAYAGE, p.pt_name AS PatientName, p.dob AS PTD_DOB, a.admit_date AS AdmitDate, a.bed_no AS BedNo " &
+            Return Query("SELECT p.sex AS PTC_SEX, " & PatientBLL.AgeColumns & ", p.pt_name AS PatientName, p.dob AS PTD_DOB, a.admit_date AS AdmitDate, a.bed_no AS BedNo " &
                          "FROM admission a JOIN patient p ON p.pt_no = a.pt_no WHERE a.ip_no = @p0", ipNo)
         End Function
 
