@@ -25,3 +25,8 @@ VALUES ('IP0001', 1, 'paracetamol', 'dolo 650', 650, 'TID', 'Oral', 3, 'After fo
 
 INSERT INTO investigation (ip_no, von_slno, procname, req_date, description, remarks)
 VALUES ('IP0001', 1, 'CBC', '2026-12-02 10:30', 'complete blood count', 'Fasting sample');
+
+-- A patient whose date of birth, and so age, is not known.
+INSERT INTO patient (pt_no, pt_name, sex) VALUES ('P0002', 'unknown male', 'M');
+
+INSERT INTO admission VALUES ('IP0002', 'P0002', '2026-12-03 08:00', 'D002', 'NS1', 'General', NULL, 'G-12');

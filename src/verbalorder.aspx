@@ -124,7 +124,7 @@
                                         <input type="hidden" id="hidEntryDate" runat="server" value='<%# Eval("VOD_CALLDATE", "{0:dd/MM/yyyy hh:mm:ss tt}") %>' /></td>
                                     <td><asp:Label ID="LblDocName" runat="server" Text='<%# Eval("CALLEDDOCTOR") %>' />
                                         <input type="hidden" id="hidCalledDoctor" runat="server" value='<%# Eval("VOC_CALLDOCODE") %>' /></td>
-                                    <td><asp:Label ID="LblInstructions" runat="server" Text='<%# Eval("VOC_INSTRCTIONS") %>' /></td>
+                                    <td><asp:Label ID="LblInstructions" runat="server" Text='<%# HttpUtility.HtmlEncode(Eval("VOC_INSTRCTIONS")) %>' /></td>
                                     <td><%# Eval("VerifFlag") %> <%# Eval("CALLEDNURSE") %>
                                         <input type="hidden" id="hidverified" runat="server" value='<%# Eval("VOC_VERIFYINSTR") %>' />
                                         <input type="hidden" id="hidPrescription" runat="server" value='<%# Eval("VOC_PRESCEXIST") %>' />

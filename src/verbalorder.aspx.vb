@@ -80,19 +80,19 @@ Public Class NS_VerbalOrder
                 Div_Admission_Date.InnerText = Admitdate
                 Div_IP_Number.InnerText = IPNo
                 bedNo = dt.Rows(0)("Gender") + "/ "
-                If Not IsDBNull(dt.Rows(0)("PTN_YEARAGE")) And dt.Rows(0)("PTN_YEARAGE") > 0 Then
+                If Not IsDBNull(dt.Rows(0)("PTN_YEARAGE")) AndAlso dt.Rows(0)("PTN_YEARAGE") > 0 Then
                     If bedNo <> "" Then
                         bedNo = bedNo & ""
                     End If
                     bedNo = bedNo & dt.Rows(0)("PTN_YEARAGE") & "Y "
                 End If
-                If Not IsDBNull(dt.Rows(0)("PTN_MONTHAGE")) And dt.Rows(0)("PTN_MONTHAGE") > 0 Then
+                If Not IsDBNull(dt.Rows(0)("PTN_MONTHAGE")) AndAlso dt.Rows(0)("PTN_MONTHAGE") > 0 Then
                     If bedNo <> "" Then
                         bedNo = bedNo & ""
                     End If
                     bedNo = bedNo & dt.Rows(0)("PTN_MONTHAGE") & "M "
                 End If
-                If Not IsDBNull(dt.Rows(0)("PTN_DAYAGE")) And dt.Rows(0)("PTN_DAYAGE") > 0 Then
+                If Not IsDBNull(dt.Rows(0)("PTN_DAYAGE")) AndAlso dt.Rows(0)("PTN_DAYAGE") > 0 Then
                     If bedNo <> "" Then
                         bedNo = bedNo & ""
                     End If
@@ -190,22 +190,22 @@ Public Class NS_VerbalOrder
                 Exit Sub
             Else
                 If hdnVerifReq.Value = "D" Then
-                    If String.IsNullOrEmpty(hdnDblVerified.Value.Trim) Then
+                    If String.IsNullOrEmpty(hdnDblVerified.Value.Trim) Or String.IsNullOrEmpty(Session("DblVerifUser")) Then
                         _genFun.RunScript(Me, "DoubleVerification();", False)
                         hdnVerifCalledBy.Value = "btnSave"
                         Exit Sub
                     End If
                 ElseIf hdnVerifReq.Value = "E" Then
-                    If String.IsNullOrEmpty(hdnEyeWitnessVerified.Value) Then
+                    If String.IsNullOrEmpty(hdnEyeWitnessVerified.Value) Or String.IsNullOrEmpty(Session("EyeWitnessUser")) Then
                         _genFun.RunScript(Me, "EyewitnessVerification();", False)
                         hdnVerifCalledBy.Value = "btnSave"
                         Exit Sub
                     End If
                 End If
-                _IpverbalDto.dblVerifUser = hdnDblVerifyUserCode.Value
-                _IpverbalDto.dblVerifChk = IIf(hdnDblVerified.Value = "Y", True, False)
-                _IpverbalDto.EyeWitnessChk = IIf(hdnEyeWitnessVerified.Value = "Y", True, False)
-                _IpverbalDto.EyeWitnessUser = hdnEyeWitnessNurseCode.Value
+                _IpverbalDto.dblVerifUser = Session("DblVerifUser") & ""
+                _IpverbalDto.dblVerifChk = IIf(hdnDblVerified.Value = "Y" And _IpverbalDto.dblVerifUser <> "", True, False)
+                _IpverbalDto.EyeWitnessChk = IIf(hdnEyeWitnessVerified.Value = "Y" And Session("EyeWitnessUser") & "" <> "", True, False)
+                _IpverbalDto.EyeWitnessUser = Session("EyeWitnessUser") & ""
                 If hidReqNo.Value <> "" Then
                     hdnMode.Value = "E"
                 End If
@@ -292,6 +292,8 @@ Public Class NS_VerbalOrder
             hdnDblVerified.Value = ""
             hdnDblVerifyUserCode.Value = ""
             hdnEyeWitnessNurseCode.Value = ""
+            Session.Remove("DblVerifUser")
+            Session.Remove("EyeWitnessUser")
             Dim StationDetails As New NurseStationDto
             Dim stationBll As NurseStationBLL
             stationBll = New NurseStationBLL
@@ -333,7 +335,7 @@ Public Class NS_VerbalOrder
                 txtEntDate.Value = CType(e.Item.FindControl("hidEntryDate"), HtmlInputHidden).Value
                 txtDocList.Value = CType(e.Item.FindControl("LblDocName"), Label).Text
                 hiddoccode.Value = CType(e.Item.FindControl("hidCalledDoctor"), HtmlInputHidden).Value
-                txtinstructions.Value = CType(e.Item.FindControl("LblInstructions"), Label).Text
+                txtinstructions.Value = HttpUtility.HtmlDecode(CType(e.Item.FindControl("LblInstructions"), Label).Text)
                 hidReqNo.Value = e.CommandArgument.ToString
                 Dim ChkVerify As String = CType(e.Item.FindControl("hidverified"), HtmlInputHidden).Value
                 Select Case ChkVerify
@@ -497,7 +499,7 @@ Public Class NS_VerbalOrder
                     strdata = strdata & "<tr>"
                     strdata = strdata & "<td>Instructions</td>"
                     strdata = strdata & "<td>:</td>"
-                    strdata = strdata & "<td colspan='7' style='word-break:break-word;'>" & dt_Details.Rows(0)("VOC_INSTRCTIONS") & "</td>"
+                    strdata = strdata & "<td colspan='7' style='word-break:break-word;'>" & HttpUtility.HtmlEncode(dt_Details.Rows(0)("VOC_INSTRCTIONS")) & "</td>"
                     strdata = strdata & "</tr>"
                 End If
 
@@ -637,6 +639,7 @@ Public Class NS_VerbalOrder
 
             Return strdata
         Catch ex As Exception
+            _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Return Nothing
         End Try
 
@@ -712,8 +715,8 @@ Public Class NS_VerbalOrder
                     End If
                     strdata = strdata & "<td style='text-align:left;'>" & Status & "</td>"
                     strdata = strdata & "</tr>"
-                    strdata = strdata & "</tbody>"
                 Next
+                strdata = strdata & "</tbody>"
                 strdata = strdata & "</table></div>"
             End If
 
@@ -798,6 +801,7 @@ Public Class NS_VerbalOrder
                     dr("UserCode") = UserDto.UserCode
                     dr("Auth") = "Y"
                     dr("ErrMsg") = ""
+                    HttpContext.Current.Session("DblVerifUser") = UserDto.UserCode
                 Else
                     dr("UserCode") = ""
                     dr("Auth") = "N"
@@ -855,6 +859,7 @@ Public Class NS_VerbalOrder
                     dr("UserCode") = UserDto.UserCode
                     dr("Auth") = "Y"
                     dr("ErrMsg") = ""
+                    HttpContext.Current.Session("EyeWitnessUser") = UserDto.UserCode
                 Else
                     dr("UserCode") = ""
                     dr("Auth") = "N"

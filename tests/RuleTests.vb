@@ -63,6 +63,7 @@ Public Class RuleTests
         Dim logFile = IO.Path.Combine(AppContext.BaseDirectory, "../../../../src/App_Data/verbalorder.log")
         Dim before = If(IO.File.Exists(logFile), IO.File.ReadAllText(logFile).Length, 0)
         Dim anna = Browser.SignedIn("anna", "anna123")
+        anna.PageMethod("GetDVUserAuth", JobTests.BellasLogin)
         anna.PostBack(JobTests.OrderFields("Order for an unknown doctor", "hiddoccode", "D999", "hdnDblVerified", "Y"))
         Assert.Contains("ShowError('Error','Error on save')", anna.Html)
         Assert.Contains("Method : SaveVerbalOrder", IO.File.ReadAllText(logFile).Substring(before))
