@@ -41,6 +41,11 @@ Public Class Browser
         Return JsonDocument.Parse(response.Content.ReadAsStringAsync().Result).RootElement.GetProperty("d").GetString()
     End Function
 
+    ' The page's view of an order of the seed admission IP0001, as its View link asks for it.
+    Public Function ViewOrder(number As String) As String
+        Return PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""" & number & """}}")
+    End Function
+
     Public Function Field(name As String) As String
         Return Attribute(Regex.Match(Html, "<input name=""" & Regex.Escape(name) & """[^>]*>").Value, "value")
     End Function

@@ -70,7 +70,7 @@ Public Class JobTests
         Assert.Contains("<Auth>Y</Auth>", xml)
         clara.PostBack("hdnEyeWitnessVerified", "Y", "hdnEyeWitnessNurseCode", "U002", "btnSave", "Save")
         Assert.Contains("ShowError('Info','Data saved successfully')", clara.Html)
-        Dim view = clara.PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""" & clara.Field("hidReqNo") & """}}")
+        Dim view = clara.ViewOrder(clara.Field("hidReqNo"))
         Assert.Contains("title='Eyewitness'>Bella Varghese", view)
     End Sub
 
@@ -101,13 +101,13 @@ Public Class JobTests
     <Fact>
     Sub J7_ViewsAnOrderWithItsPrescriptionsAndInvestigations()
         Dim anna = Browser.SignedIn("anna", "anna123")
-        Dim html = anna.PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""1""}}")
+        Dim html = anna.ViewOrder("1")
         For Each shown In {"Mary Joseph", "12 Rose Villa, MG Road, Kochi", "01/12/2026 09:30:00 AM", "B-204-1", "02/12/2026 10:15:00 AM", "Dr. John Mathew",
                           "Anna George", "Start paracetamol and check blood count", "Bella Varghese", "Paracetamol (Dolo 650)", "Continue", "10:30:00 AM", "Complete Blood Count"}
             Assert.Contains(shown, html)
         Next
         Dim number = SaveVerified(anna, "Call if K+ <3.5 & Na+ >145")
-        html = anna.PageMethod("LoadVerbalOrder", "{""paramData"":{""IPNO"":""IP0001"",""ptno"":""P0001"",""Docode"":""D001"",""VONkey"":""" & number & """}}")
+        html = anna.ViewOrder(number)
         Assert.Contains(">Call if K+ &lt;3.5 &amp; Na+ &gt;145</td>", html)
     End Sub
 End Class
