@@ -15,7 +15,7 @@ Public Class JobTests
     End Function
 
     <Fact>
-    Sub J0_SignInReturnsToThePageAskedFor()
+    Sub SignInReturnsToThePageAskedFor()
         Dim browser As New Browser
         browser.Open(Browser.PatientPage)
         Assert.StartsWith("/login.aspx?ReturnUrl=", browser.Url)
@@ -25,7 +25,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J1_OpensTheAdmissionWithItsOrdersAndVerificationMode()
+    Sub OpensTheAdmissionWithItsOrdersAndVerificationMode()
         Dim anna = Browser.SignedIn("anna", "anna123")
         For Each shown In {"Mary Joseph", "F/ ", ">IP0001<", "01/12/2026 09:30:00 AM", "Dr. John Mathew", "Ward A", "Private", "Room 204", "B-204-1"}
             Assert.Contains(shown, anna.Html)
@@ -39,7 +39,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J2_SavesANewOrderAfterTheSecondNursesCheck()
+    Sub SavesANewOrderAfterTheSecondNursesCheck()
         Dim anna = Browser.SignedIn("anna", "anna123")
         anna.PostBack(OrderFields("Give ORS 200 ml"))
         Assert.Contains("DoubleVerification();", anna.Html)
@@ -55,14 +55,14 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J3_DoubleVerificationAuthorisesAnotherNurseWithPermission()
+    Sub DoubleVerificationAuthorisesAnotherNurseWithPermission()
         Dim xml = Browser.SignedIn("anna", "anna123").PageMethod("GetDVUserAuth", BellasLogin)
         Assert.Contains("<UserCode>U002</UserCode>", xml)
         Assert.Contains("<Auth>Y</Auth>", xml)
     End Sub
 
     <Fact>
-    Sub J4_EyewitnessVerifiesAnOrderOfAnEyewitnessStation()
+    Sub EyewitnessVerifiesAnOrderOfAnEyewitnessStation()
         Dim clara = Browser.SignedIn("clara", "clara123")
         clara.PostBack(OrderFields("Nebulise with salbutamol"))
         Assert.Contains("EyewitnessVerification();", clara.Html)
@@ -75,7 +75,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J5_EditsOwnRecentOrder()
+    Sub EditsOwnRecentOrder()
         Dim anna = Browser.SignedIn("anna", "anna123")
         Dim number = SaveVerified(anna, "Check BP hourly & chart")
         anna.Open(Browser.PatientPage)
@@ -90,7 +90,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J6_ReloadsAnOrdersPrescriptionsAndInvestigations()
+    Sub ReloadsAnOrdersPrescriptionsAndInvestigations()
         Dim anna = Browser.SignedIn("anna", "anna123")
         anna.PostBack("__EVENTTARGET", "BtnLoadPrev", "hidReqNo", "1")
         Assert.Contains("$('#DivEditData').show();", anna.Html)
@@ -99,7 +99,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Sub J7_ViewsAnOrderWithItsPrescriptionsAndInvestigations()
+    Sub ViewsAnOrderWithItsPrescriptionsAndInvestigations()
         Dim anna = Browser.SignedIn("anna", "anna123")
         Dim html = anna.ViewOrder("1")
         For Each shown In {"Mary Joseph", "12 Rose Villa, MG Road, Kochi", "01/12/2026 09:30:00 AM", "B-204-1", "02/12/2026 10:15:00 AM", "Dr. John Mathew",
