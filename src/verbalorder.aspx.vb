@@ -62,7 +62,7 @@ Public Class NS_VerbalOrder
     Dim _DtVerbal As New DataTable
 
     Sub LoadPatient()
-        Dim docName, DocCode, Admitdate, Ptid, IPNo As String
+        Dim docName, patientName, genderAge, Admitdate, Ptid, IPNo As String
         Dim bedNo As String = ""
         Dim bll As New PatientBLL
         Dim IPbll As New InPatientBLL
@@ -71,48 +71,33 @@ Public Class NS_VerbalOrder
         Ptid = Request("Pt_No")
         IPNo = Request("IpNo")
         Admitdate = Request("AdmitDate")
-        DocCode = Request("DoCode")
         Try
             If Ptid.Length > 0 Then
                 dt = bll.GetPatientById(Ptid, "", "", "", "")
                 Div_Patient_ID.InnerText = Ptid
-                docName = StrConv(dt.Rows(0)("PTC_PTNAME").ToString.Replace("..", "."), VbStrConv.ProperCase)
+                patientName = StrConv(dt.Rows(0)("PTC_PTNAME").ToString.Replace("..", "."), VbStrConv.ProperCase)
                 Div_Admission_Date.InnerText = Admitdate
                 Div_IP_Number.InnerText = IPNo
-                bedNo = dt.Rows(0)("Gender") + "/ "
+                genderAge = dt.Rows(0)("Gender") + "/ "
                 If Not IsDBNull(dt.Rows(0)("PTN_YEARAGE")) AndAlso dt.Rows(0)("PTN_YEARAGE") > 0 Then
-                    If bedNo <> "" Then
-                        bedNo = bedNo & ""
-                    End If
-                    bedNo = bedNo & dt.Rows(0)("PTN_YEARAGE") & "Y "
+                    genderAge = genderAge & dt.Rows(0)("PTN_YEARAGE") & "Y "
                 End If
                 If Not IsDBNull(dt.Rows(0)("PTN_MONTHAGE")) AndAlso dt.Rows(0)("PTN_MONTHAGE") > 0 Then
-                    If bedNo <> "" Then
-                        bedNo = bedNo & ""
-                    End If
-                    bedNo = bedNo & dt.Rows(0)("PTN_MONTHAGE") & "M "
+                    genderAge = genderAge & dt.Rows(0)("PTN_MONTHAGE") & "M "
                 End If
                 If Not IsDBNull(dt.Rows(0)("PTN_DAYAGE")) AndAlso dt.Rows(0)("PTN_DAYAGE") > 0 Then
-                    If bedNo <> "" Then
-                        bedNo = bedNo & ""
-                    End If
-                    bedNo = bedNo & dt.Rows(0)("PTN_DAYAGE") & "D"
+                    genderAge = genderAge & dt.Rows(0)("PTN_DAYAGE") & "D"
                 End If
-                Div_Patient_Name.InnerHtml = docName & "&nbsp;,&nbsp;  <span>" & bedNo & "</span>"
+                Div_Patient_Name.InnerHtml = patientName & "&nbsp;,&nbsp;  <span>" & genderAge & "</span>"
             End If
-            Dim nusurStation, RoomType As String
-            Dim bedAllocation As DateTime
-            Dim datBedAllocation As Boolean
-            Dim gen As New GenFunction
-            bedAllocation = Nothing
-            datBedAllocation = False
+            Dim nursingStation, RoomType As String
             If IPNo.Length > 0 Then
                 dtBed = IPbll.GetPatientBedInfoById(IPNo, "")
                 Div_Admission_Date.InnerText = _genFun.GetDateString(dtBed.Rows(0)("Admission_Date"), "dd/MM/yyyy hh:mm:ss tt")
                 docName = dtBed.Rows(0)("Doctor_Name")
                 Div_Doctor_Name.InnerText = "Dr. " & docName
-                nusurStation = dtBed.Rows(0)("Nursing_Station")
-                Div_Nursing_Station.InnerText = nusurStation
+                nursingStation = dtBed.Rows(0)("Nursing_Station")
+                Div_Nursing_Station.InnerText = nursingStation
                 bedNo = dtBed.Rows(0)("Bed_Number")
 
                 Div_Bed_Number.InnerText = bedNo
