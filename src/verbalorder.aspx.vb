@@ -168,7 +168,6 @@ Public Class NS_VerbalOrder
     End Sub
     Sub SaveVerbalOrder()
         If ValidatePage() = True Then
-            Dim gen As New GenFunction
             If ChkVerified.Checked = False Then
                 _genFun.RunScript(Me, "ShowError('Warning','Please mark re-checked with doctor')", False)
                 ChkVerified.Focus()
@@ -208,7 +207,7 @@ Public Class NS_VerbalOrder
                     strVOC_VERIFYINSTR = "N"
                 End If
                 _IpverbalDto.VOC_VERIFYINSTR = strVOC_VERIFYINSTR
-                gen.ConvertToDate(txtEntDate.Value, _IpverbalDto.VOD_CALLDATE, "dd/MM/yyyy hh:mm:ss tt")
+                _genFun.ConvertToDate(txtEntDate.Value, _IpverbalDto.VOD_CALLDATE, "dd/MM/yyyy hh:mm:ss tt")
                 If hidPrescent.Value = "1" Then
                     _IpverbalDto.VOC_PRESCEXIST = "Y"
                 Else
@@ -342,7 +341,6 @@ Public Class NS_VerbalOrder
     End Sub
 
     Protected Sub RptVerbalOrders_ItemDataBound(sender As Object, e As RepeaterItemEventArgs) Handles RptVerbalOrders.ItemDataBound
-        Dim _genFun As New GenFunction
         Dim timeExp As DateTime
 
         If e.Item.ItemType = ListItemType.AlternatingItem Or e.Item.ItemType = ListItemType.Item Then
@@ -363,7 +361,6 @@ Public Class NS_VerbalOrder
     <Web.Services.WebMethod()> _
     Public Shared Function LoadVerbalOrder(ByVal paramData As Dictionary(Of String, String)) As String
         Dim ipbll As New InPatientBLL
-        Dim dt_Info As New DataTable
         Dim dt_Details As New DataTable
         Dim strdata As String = ""
         Dim _genFun As New GenFunction
@@ -371,7 +368,6 @@ Public Class NS_VerbalOrder
         Dim Age As String = ""
         Dim verbalBll As New IPVerbalOrderBLL
         Dim dt_Orders As New DataTable
-        Dim dateFun As New GenFunction
 
         Try
             dt_Orders = ipbll.GetPatientDataForAdmissionPrint(paramData("IPNO"))
@@ -579,8 +575,6 @@ Public Class NS_VerbalOrder
 
             Dim INVbll As New IPInvestigationBLL
             Dim dt_Investigations As New DataTable
-            Dim ProcName As String = ""
-            Dim usr As String = ""
             dt_Investigations = INVbll.LoadInvestigationsForVerbalOrder(Val(paramData("VONkey")), paramData("IPNO"), "")
 
             If dt_Investigations.Rows.Count > 0 Then
@@ -604,7 +598,7 @@ Public Class NS_VerbalOrder
                 cnt = cnt + 1
                 strdata = strdata & "<tr>"
                 strdata = strdata & "<td class='TableData'>" & cnt & "</td>"
-                dateFun.ConvertToDate(dr("ReqDate"), CallDate, "dd/MM/yyyy hh:mm:ss tt")
+                _genFun.ConvertToDate(dr("ReqDate"), CallDate, "dd/MM/yyyy hh:mm:ss tt")
                 strdata = strdata & "<td class='TableData' style='text-align:left;'>" & CallDate.ToString("hh:mm:ss tt", CultureInfo.InvariantCulture) & "</td>"
                 strdata = strdata & "<td class='TableData' style='text-align:left;'>" & StrConv(dr("Description"), VbStrConv.ProperCase) & "</td>"
                 strdata = strdata & "<td class='TableData' style='word-break:break-word;'>" & IIf(IsDBNull(dr("Remarks")), "", dr("Remarks")) & "</td>"
@@ -631,16 +625,8 @@ Public Class NS_VerbalOrder
     End Function
 
     Private Sub LoadPrecInvgst(ByVal vonslno As Long)
-        Dim ipbll As New InPatientBLL
-        Dim dt_Info As New DataTable
         Dim dt_Details As New DataTable
         Dim strdata As String = ""
-        Dim _genFun As New GenFunction
-        Dim dt_Other As New DataTable
-        Dim Age As String = ""
-        Dim verbalBll As New IPVerbalOrderBLL
-        Dim dt_Orders As New DataTable
-        Dim dateFun As New GenFunction
 
         Try
             Dim Prsc_bll As New IPPrescriptionBLL
@@ -707,8 +693,6 @@ Public Class NS_VerbalOrder
 
             Dim INVbll As New IPInvestigationBLL
             Dim dt_Investigations As New DataTable
-            Dim ProcName As String = ""
-            Dim usr As String = ""
             dt_Investigations = INVbll.LoadInvestigationsForVerbalOrder(Val(vonslno), Request("IPNO"), "")
 
             If dt_Investigations.Rows.Count > 0 Then
@@ -730,7 +714,7 @@ Public Class NS_VerbalOrder
                 cnt = cnt + 1
                 strdata = strdata & "<tr>"
                 strdata = strdata & "<td>" & cnt & "</td>"
-                dateFun.ConvertToDate(dr("ReqDate"), CallDate, "dd/MM/yyyy hh:mm:ss tt")
+                _genFun.ConvertToDate(dr("ReqDate"), CallDate, "dd/MM/yyyy hh:mm:ss tt")
                 strdata = strdata & "<td>" & CallDate.ToString("hh:mm:ss tt", CultureInfo.InvariantCulture) & "</td>"
                 strdata = strdata & "<td style='text-align:left;width:20%;'>" & StrConv(dr("Description"), VbStrConv.ProperCase) & "</td>"
                 strdata = strdata & "<td style='text-align:left;width:20%;'>" & IIf(IsDBNull(dr("Remarks")), "", dr("Remarks")) & "</td>"
@@ -821,7 +805,7 @@ Public Class NS_VerbalOrder
         Dim UserBLL As New UserProfileBLL
         Dim UserDto As New UserProfileDto
         Dim userSettings As New SettingsBLL
-        Dim _genral As New GenFunction
+        Dim _genFun As New GenFunction
         Dim ds As New DataSet
         Dim userListDT As New DataTable
         userListDT.Columns.Add("UserCode")
@@ -862,7 +846,7 @@ Public Class NS_VerbalOrder
                 Return ds.GetXml
             End If
         Catch ex As Exception
-            _genral.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
+            _genFun.AddToLogFile("Method : " & System.Reflection.MethodBase.GetCurrentMethod().Name & " , Exception: " & ex.Message & " Exception Path : " & HttpContext.Current.Request.RawUrl, ex, "", "")
             Dim dr = userListDT.NewRow
             dr("UserCode") = ""
             dr("Auth") = "N"
