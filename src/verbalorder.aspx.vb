@@ -122,7 +122,6 @@ Public Class NS_VerbalOrder
     Function ValidatePage() As Boolean
         Dim CalDate, patAdmitDate As DateTime
         Dim calladate As String
-        Dim RetPage As Boolean
         If txtEntDate.Value = "" Then
             _genFun.RunScript(Me, "ShowError('Warning','Please enter calling date')", False)
             txtEntDate.Focus()
@@ -153,11 +152,10 @@ Public Class NS_VerbalOrder
         If CalDate < patAdmitDate Then
             _genFun.RunScript(Me, "ShowError('Warning','Called date should be greater than admission date')", False)
 
-            RetPage = False
+            ValidatePage = False
             Exit Function
         End If
-        RetPage = True
-        ValidatePage = RetPage
+        ValidatePage = True
     End Function
 
     Sub ClearControls()
@@ -253,7 +251,7 @@ Public Class NS_VerbalOrder
     End Sub
 
     Sub LoadVerbalOrders()
-        _DtVerbal = _IPVerbalBll.LoadVerbalOrders(Request("IpNo").Trim.ToString)
+        _DtVerbal = _IPVerbalBll.LoadVerbalOrders(Request("IpNo").Trim)
         _DtVerbal.Columns.Add("VerifFlag")
         If _DtVerbal.Rows.Count > 0 Then
             Dim stationBll As NurseStationBLL
@@ -412,7 +410,7 @@ Public Class NS_VerbalOrder
 
             strdata &= " <tr>"
             strdata &= "<td>Address</td>"
-            dt_Other = ipbll.GetInPatientInfo(paramData("IPNO").ToString())
+            dt_Other = ipbll.GetInPatientInfo(paramData("IPNO"))
             Dim strAddress As String = ""
             If dt_Other.Rows.Count > 0 Then
                 If Not IsDBNull(dt_Other.Rows(0)("address1")) Then
@@ -636,7 +634,7 @@ Public Class NS_VerbalOrder
             sln = 0
             Dosage = 0
             Status = ""
-            If Val(vonslno) > 0 Then
+            If vonslno > 0 Then
                 dt_Details = Prsc_bll.LoadPrescription(0, Request("IPNO"), "", "", vonslno, "N", "N")
             End If
 
@@ -693,7 +691,7 @@ Public Class NS_VerbalOrder
 
             Dim INVbll As New IPInvestigationBLL
             Dim dt_Investigations As New DataTable
-            dt_Investigations = INVbll.LoadInvestigationsForVerbalOrder(Val(vonslno), Request("IPNO"), "")
+            dt_Investigations = INVbll.LoadInvestigationsForVerbalOrder(vonslno, Request("IPNO"), "")
 
             If dt_Investigations.Rows.Count > 0 Then
                 strdata &= "<div class='SubText' style='margin-bottom: 2px;'>Investigations</div>"
